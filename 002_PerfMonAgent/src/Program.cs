@@ -29,7 +29,7 @@ namespace PerfMonAgent
 
             // Options are read even when parsing failed, so the trace option set before the error
             // still takes effect.
-            Logging.TraceEnabled = parser.Options.ContainsKey((int)CommandOption.kTrace);
+            Logging.TraceEnabled = parser.Options.ContainsKey((int)CommandOptions.kTrace);
             Logging.InitTraces();
             Logging.TraceMessage("Starting CalreLia process " + Process.GetCurrentProcess().Id);
 

@@ -11,6 +11,8 @@ namespace PerfMonAgent
         kNoEventManifest,
         kXperfNotStarted,
         kErrorStartingMonitor,
-        kProxyAuthenticationRequired
+        kProxyAuthenticationRequired,
+        kInvalidArg,
+        kInvalidFileName
     }
 }

@@ -3,15 +3,6 @@ using PerfMonAgent.Utility;
 
 namespace PerfMonAgent.Command
 {
-    enum CommandAction
-    {
-        kUsage,
-        kStart,
-        kStop,
-        kMonitor,
-        kUpgrade
-    }
-
     static class CommandDispatcher
     {
         /// <summary>

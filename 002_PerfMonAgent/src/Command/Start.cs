@@ -24,7 +24,7 @@ namespace PerfMonAgent.Command
             if (!EtlEventsRegistered())
             {
                 if (!RegisterETLEvents(config.ProcessId))
-                    return (int)ReturnCode.kRegisterEventFailed;
+                    return (int)ReturnCode.kNoEventManifest;
             }
             var substituteParams = new Dictionary<string, string>();
             substituteParams.Add("$(ThisPid)",
@@ -52,7 +52,7 @@ namespace PerfMonAgent.Command
                 if (!XPerf.ExecuteXperfWithArgs(xperfCommandLine.ToString(),
                                                 config.Platform, 30000))
                 {
-                    ec = (int)ReturnCode.kXPerfStartFailed;
+                    ec = (int)ReturnCode.kXperfNotStarted;
                     break;
                 }
             }
@@ -110,7 +110,7 @@ namespace PerfMonAgent.Command
             catch (Exception e)
             {
                 Logging.ReportException(e);
-                return (int)ReturnCode.kStartAgentFailed;
+                return (int)ReturnCode.kErrorStartingMonitor;
             }
             // A monitor that has already exited counts as a failure.
             if (agent != null && !agent.HasExited)
@@ -119,7 +119,7 @@ namespace PerfMonAgent.Command
                 return -agent.Id;
             }
             Logging.TraceMessage("Start failed to start monitor process, monitor exited with " + agent.ExitCode);
-            return (int)ReturnCode.kStartAgentFailed;
+            return (int)ReturnCode.kErrorStartingMonitor;
         }
 
         /// <summary>
