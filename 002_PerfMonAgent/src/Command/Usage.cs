@@ -16,7 +16,7 @@ namespace PerfMonAgent.Command
         const string modeUpgrade = "/upgrade";
 
         const string optionUserid = "/userid";
-        const string optionPid = "pid";
+        const string optionPid = "/pid";
         const string optionConfig = "/config";
         const string optionPlatform = "/platform";
         const string optionVernum = "/vernum";
