@@ -13,6 +13,10 @@ Public Class PackageExplorerTests
         Return bundle
     End Function
 
+    Private Shared Sub DeleteIfEmpty(folder As String)
+        If Directory.Exists(folder) AndAlso Directory.GetFileSystemEntries(folder).Length = 0 Then Directory.Delete(folder)
+    End Sub
+
     <Fact>
     Public Sub ListsBundlesForAutoCADPerUserFirst()
         Dim user As String = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData)
@@ -37,6 +41,10 @@ Public Class PackageExplorerTests
         Finally
             For Each bundle As String In made
                 Directory.Delete(bundle, True)
+            Next
+            For Each root As String In {user, common}
+                DeleteIfEmpty(Path.Combine(root, "Autodesk", "ApplicationPlugins"))
+                DeleteIfEmpty(Path.Combine(root, "Autodesk"))
             Next
         End Try
     End Sub
