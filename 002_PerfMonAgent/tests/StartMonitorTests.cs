@@ -58,6 +58,7 @@ namespace PerfMonAgent.Tests
             foreach (Match logger in Regex.Matches(merged, " -f (\\S+)"))
                 Assert.False(File.Exists(logger.Groups[1].Value));
         }
+
         [Fact]
         public void WithoutFileTheMonitorDeletesTheGzip()
         {
