@@ -34,18 +34,21 @@ namespace PerfMonAgent.Tests
         }
 
         /// <summary>
-        /// Runs the agent from the run layout, as a user would, with the wevtutil stand-in on
-        /// PATH and its trace file in a fresh ApplicationData folder. Returns the exit code.
+        /// Runs the agent from the run layout, as a user would, in the agent's folder unless told
+        /// another, with the wevtutil stand-in and the system's folders (not the agent's) on PATH,
+        /// its trace file in a fresh ApplicationData folder and a temp folder whose name holds a
+        /// space. Returns the exit code.
         /// </summary>
-        public static int RunAgent(string args, out string traceFile)
+        public static int RunAgent(string args, out string traceFile, string workingDirectory = null)
         {
             var appData = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
-            Directory.CreateDirectory(appData);
+            Directory.CreateDirectory(Path.Combine(appData, "temp folder"));
             var start = new ProcessStartInfo("mono", Path.Combine(Run, "agent", "AcPerfMonAgent.exe") + " " + args);
             start.UseShellExecute = false;
-            start.WorkingDirectory = Path.Combine(Run, "agent");
-            start.EnvironmentVariables["PATH"] = Path.Combine(Run, "bin") + ":" + start.EnvironmentVariables["PATH"];
+            start.WorkingDirectory = workingDirectory ?? Path.Combine(Run, "agent");
+            start.EnvironmentVariables["PATH"] = Path.Combine(Run, "bin") + ":/usr/local/bin:/usr/bin:/bin";
             start.EnvironmentVariables["XDG_CONFIG_HOME"] = appData;
+            start.EnvironmentVariables["TMPDIR"] = Path.Combine(appData, "temp folder");
             using (var agent = Process.Start(start))
             {
                 agent.WaitForExit();

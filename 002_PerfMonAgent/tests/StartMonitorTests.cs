@@ -31,7 +31,7 @@ namespace PerfMonAgent.Tests
                 StandIns.WaitForTrace(trace, "( -pids " + cad.Id + " -f )");
 
                 // The monitor deletes the config once read, then starts to wait on the process.
-                var config = StandIns.WaitForTrace(trace, "Start is saving config file to (\\S+)");
+                var config = StandIns.WaitForTrace(trace, "Start is saving config file to (.+)");
                 for (int i = 0; i < 100 && File.Exists(config); i++)
                     Thread.Sleep(100);
                 Thread.Sleep(1000);
@@ -55,7 +55,7 @@ namespace PerfMonAgent.Tests
             Assert.Contains("AcPerfMonAgentSession: -start AcPerfMonAgentSession -on Autodesk-AutoCAD", merged);
             Assert.Contains("NT Kernel Logger: -on PROC_THREAD", merged);
             Assert.False(File.Exists(file));
-            foreach (Match logger in Regex.Matches(merged, " -f (\\S+)"))
+            foreach (Match logger in Regex.Matches(merged, " -f (.+)"))
                 Assert.False(File.Exists(logger.Groups[1].Value));
         }
 
@@ -63,13 +63,13 @@ namespace PerfMonAgent.Tests
         public void WithoutFileTheMonitorDeletesTheGzip()
         {
             var trace = TraceUntilExit("");
-            var gzip = StandIns.WaitForTrace(trace, "Monitor is compressing etl file \\S+ to (\\S+)");
+            var gzip = StandIns.WaitForTrace(trace, "Monitor is compressing etl file .+ to (.+)");
             StandIns.WaitForTrace(trace, "(Monitor is deleting file " + gzip + ")");
             Assert.False(File.Exists(gzip));
         }
 
         [Fact]
-        public void AFailedLoggerStopsTheLoggersStartedBefore()
+        public void AFailedLoggerOrMonitorStopsTheLoggersStartedBefore()
         {
             // The kernel logger runs already, so the second setting's start fails.
             var kernelTrace = Path.GetTempFileName();
@@ -83,6 +83,17 @@ namespace PerfMonAgent.Tests
             }
             Assert.Equal("", StandIns.RunningSessions());
             File.Delete(kernelTrace);
+
+            // Started outside the agent's folder, Start finds no AcPerfMonAgent.exe to run as monitor.
+            using (var cad = StandIns.StartCadHost())
+            {
+                string trace;
+                Assert.Equal((int)ReturnCode.kErrorStartingMonitor,
+                             StandIns.RunAgent("/start /userid=U /pid=" + cad.Id + " /platform=x64 /trace", out trace, StandIns.Run));
+                cad.Kill();
+                Assert.False(File.Exists(StandIns.WaitForTrace(trace, "Start is saving config file to (.+)")));
+            }
+            Assert.Equal("", StandIns.RunningSessions());
         }
 
         [Fact]

@@ -44,7 +44,7 @@ namespace PerfMonAgent.Command
                 StringBuilder xperfCommandLine = 
                     new StringBuilder(SubstituteXperfParams(set.Arg,
                                                             substituteParams));
-                xperfCommandLine.AppendFormat(" -f {0}", set.LogFileName);
+                xperfCommandLine.AppendFormat(" -f \"{0}\"", set.LogFileName);
 
 
                 // Each start may take at most 30 s. The first failure stops the loop, and later
@@ -92,7 +92,7 @@ namespace PerfMonAgent.Command
             try
             {
                 string agentArgs =
-                    String.Format("/monitor /config={0}",
+                    String.Format("/monitor /config=\"{0}\"",
                                     configFile);
                 if (Logging.TraceEnabled)
                 {
@@ -110,7 +110,6 @@ namespace PerfMonAgent.Command
             catch (Exception e)
             {
                 Logging.ReportException(e);
-                return (int)ReturnCode.kErrorStartingMonitor;
             }
             // A monitor that has already exited counts as a failure.
             if (agent != null && !agent.HasExited)
@@ -118,7 +117,13 @@ namespace PerfMonAgent.Command
                 Logging.TraceMessage("Start started monitor process id " + agent.Id);
                 return -agent.Id;
             }
-            Logging.TraceMessage("Start failed to start monitor process, monitor exited with " + agent.ExitCode);
+            if (agent != null)
+                Logging.TraceMessage("Start failed to start monitor process, monitor exited with " + agent.ExitCode);
+            // Without a monitor, the loggers are stopped here and the config file is removed.
+            string monitorlessEtl = XPerf.StopRegisteredLoggers(config, null, 60000);
+            if (monitorlessEtl != null)
+                File.Delete(monitorlessEtl);
+            File.Delete(configFile);
             return (int)ReturnCode.kErrorStartingMonitor;
         }
 
