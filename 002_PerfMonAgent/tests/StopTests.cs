@@ -19,11 +19,13 @@ namespace PerfMonAgent.Tests
     /// </summary>
     public class StopTests
     {
-        static string MonitorUntilStopped(bool doNotSend, Action<ScriptInterface> page)
+        static string MonitorUntilStopped(bool doNotSend, Action<ScriptInterface> page, bool gzipBlocked = false)
         {
             StandIns.UseIntakeHost(StandIns.IntakeHost);
             var file = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName());
             File.WriteAllText(file, "merged trace");
+            if (gzipBlocked)
+                Directory.CreateDirectory(file + ".gz");
             var configFile = Path.GetTempFileName();
             using (var cad = StandIns.StartCadHost())
             {
@@ -47,7 +49,8 @@ namespace PerfMonAgent.Tests
                 Assert.Equal((int)ReturnCode.kOk, result);
                 cad.Kill();
             }
-            Assert.False(File.Exists(file));
+            // The merged trace is deleted only once it is compressed.
+            Assert.Equal(gzipBlocked, File.Exists(file));
             return file + ".gz";
         }
 
@@ -84,6 +87,14 @@ namespace PerfMonAgent.Tests
             Assert.True(File.Exists(gzip));
             Assert.False(blob.Exists());
             File.Delete(gzip);
+        }
+
+        [Fact]
+        public void AGzipThatCannotBeWrittenKeepsTheTrace()
+        {
+            var gzip = MonitorUntilStopped(true, null, true);
+            Directory.Delete(gzip);
+            File.Delete(Path.ChangeExtension(gzip, null));
         }
 
         [Fact]

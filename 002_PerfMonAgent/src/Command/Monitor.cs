@@ -81,6 +81,7 @@ namespace PerfMonAgent.Command
 
             bool wasSignaled = false;
             Thread thread = null;
+            EtlProcessor p = null;
             try
             {
                 Logging.TraceMessage("Monitor is waiting for signal or for main process to exit");
@@ -93,7 +94,7 @@ namespace PerfMonAgent.Command
                                                  true : false;
                 // Loggers are stopped whichever way the wait ended. This runs on a worker thread
                 // so it can proceed while the form is open.
-                EtlProcessor p = new EtlProcessor(etlFileName, compressedFileName);
+                p = new EtlProcessor(etlFileName, compressedFileName);
                 thread = new Thread(p.DoProcessEtlFiles);
                 thread.Start(config);
             }
@@ -122,10 +123,10 @@ namespace PerfMonAgent.Command
 
 
             // The join follows the form, so the compressed file is complete before the upload
-            // reads it.
+            // reads it. A file that failed to compress is not uploaded.
             thread.Join();
 
-            if (wasSignaled && !config.DoNotSend && browser != null)
+            if (wasSignaled && !config.DoNotSend && browser != null && p.Compressed)
                 UploadEtl(browser.EtlUri, browser.EtlSAS, compressedFileName);
 
             //cleanup
@@ -205,10 +206,9 @@ namespace PerfMonAgent.Command
         }
 
         /// <summary>
-        /// Errors are logged and not rethrown, so callers cannot tell whether the output was
-        /// written.
+        /// Errors are logged and not rethrown; the result tells whether the output was written.
         /// </summary>
-        private static void
+        private static bool
         CompressFile(string fileName, string outfilename)
         {
             try
@@ -231,7 +231,9 @@ namespace PerfMonAgent.Command
             catch (Exception e)
             {
                 Logging.ReportException(e);
+                return false;
             }
+            return true;
 
         }
 
@@ -239,6 +241,7 @@ namespace PerfMonAgent.Command
         {
             private string CompressedFileName;
             private string EtlFileName;
+            public bool Compressed;
 
             public EtlProcessor(string etlFileName, string compressedFileName)
             {
@@ -254,9 +257,10 @@ namespace PerfMonAgent.Command
 
                 // The wait is 600000 ms, i.e. 10 minutes.
                 XPerf.StopRegisteredLoggers(config, EtlFileName, 600000);
-                CompressFile(EtlFileName, CompressedFileName);
-                //cleanup
-                File.Delete(EtlFileName);
+                Compressed = CompressFile(EtlFileName, CompressedFileName);
+                //cleanup, only once the trace is compressed
+                if (Compressed)
+                    File.Delete(EtlFileName);
             }
         }
     }
