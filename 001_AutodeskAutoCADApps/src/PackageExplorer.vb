@@ -61,24 +61,26 @@ Public Class PackageExplorer
                 Dim xmlReader As XmlTextReader = New XmlTextReader(fsXml)
                 ' DTDs and external entities in the manifest are not resolved.
                 xmlReader.XmlResolver = Nothing
-                While (xmlReader.Read())
+                Try
+                    While (xmlReader.Read())
 
-                    ' Only the first ApplicationPackage element is read.
-                    If xmlReader.NodeType = XmlNodeType.Element And xmlReader.Name = "ApplicationPackage" Then
-                        appDisplayName = xmlReader.GetAttribute("Name")
-                        appDisplayLang = xmlReader.GetAttribute("Name" & strLang)
-                        strProduct = xmlReader.GetAttribute("AutodeskProduct")
-                        '<ApplicationPackage SchemaVersion="1.0" ProductType="Application" Name="..." AppVersion="15.0" AutodeskProduct="AutoCAD">
-                        bIsFound = True
-                    End If
-                    'if you got the goods, then move on with life
-                    If bIsFound Then Exit While
-                End While
-
-                xmlReader.Close()
-                xmlReader = Nothing
-                fsXml.Close()
-                fsXml = Nothing
+                        ' Only the first ApplicationPackage element is read.
+                        If xmlReader.NodeType = XmlNodeType.Element And xmlReader.Name = "ApplicationPackage" Then
+                            appDisplayName = xmlReader.GetAttribute("Name")
+                            appDisplayLang = xmlReader.GetAttribute("Name" & strLang)
+                            strProduct = xmlReader.GetAttribute("AutodeskProduct")
+                            '<ApplicationPackage SchemaVersion="1.0" ProductType="Application" Name="..." AppVersion="15.0" AutodeskProduct="AutoCAD">
+                            bIsFound = True
+                        End If
+                        'if you got the goods, then move on with life
+                        If bIsFound Then Exit While
+                    End While
+                Finally
+                    xmlReader.Close()
+                    xmlReader = Nothing
+                    fsXml.Close()
+                    fsXml = Nothing
+                End Try
 
                 If bIsFound Then
 

@@ -28,6 +28,7 @@ namespace PerfMonAgent.Command
                 ReturnCode minionRC = minion.GetResponse(Builder.Uri, out Response);
                 if (minionRC != ReturnCode.kOk) return (int)minionRC;
                 PluginUpgrade upgrade = PluginUpgrade.ReadFromJSONStream(Response.GetResponseStream());
+                Response.Close();
                 if (upgrade == null) return (int)ReturnCode.kInvalidArg;
                 if (upgrade.Newer)
                 {

@@ -81,6 +81,7 @@ namespace PerfMonAgent.DataContract
                                                        out Response);
                 if (minionRC != ReturnCode.kOk) return minionRC;
                 settings = XPerfSettings.ReadFromJSONStream(Response.GetResponseStream());
+                Response.Close();
                 if (settings == null)
                     return ReturnCode.kNoConfig;
                 return ReturnCode.kOk;

@@ -42,6 +42,7 @@ namespace PerfMonAgent.Utility
                     {
                         if (errorResonse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
                         {
+                            errorResonse.Close();
                             return ReturnCode.kProxyAuthenticationRequired;
                         }
                     }

@@ -58,17 +58,19 @@ namespace PerfMonAgent.Utility
                 // and spawn the process
                 Logging.TraceMessage("Executing " + xperfExe + args);
 
-                Process p = System.Diagnostics.Process.Start(pinfo);
-                // On timeout the process is killed so a hung xperf does not outlive this agent.
-                p.WaitForExit(timeout);
-                if (p.HasExited == false)
+                using (Process p = System.Diagnostics.Process.Start(pinfo))
                 {
-                    Logging.TraceMessage("Timeout waiting to start " + xperfExe);
-                    p.Kill();
-                    return false;
+                    // On timeout the process is killed so a hung xperf does not outlive this agent.
+                    p.WaitForExit(timeout);
+                    if (p.HasExited == false)
+                    {
+                        Logging.TraceMessage("Timeout waiting to start " + xperfExe);
+                        p.Kill();
+                        return false;
+                    }
+                    Logging.TraceMessage("Exited with code " + p.ExitCode + " " + xperfExe);
+                    return p.ExitCode == 0;
                 }
-                Logging.TraceMessage("Exited with code " + p.ExitCode + " " + xperfExe);
-                return p.ExitCode == 0;
             }
             catch (Exception e)
             {
