@@ -18,11 +18,10 @@ namespace PerfMonAgent.Command
             {
                 UriBuilder Builder = new UriBuilder(Properties.Settings.Default.IntakeHost);
                 Builder.Path = Properties.Settings.Default.VersionCheckURL;
-                string name = String.Format("name=AcPerfMonAgent&version={0}", 
+                string query = String.Format("name=AcPerfMonAgent&version={0}", 
                                             System.Reflection.Assembly.GetExecutingAssembly().GetName().Version.ToString());
-                Builder.Query = name;
-                PerfMonAgent.Utility.WebMinion minion =
-                    new PerfMonAgent.Utility.WebMinion();
+                Builder.Query = query;
+                WebMinion minion = new WebMinion();
                 System.Net.WebResponse Response = null;
                 // A non-OK code from WebMinion is returned as is.
                 ReturnCode minionRC = minion.GetResponse(Builder.Uri, out Response);

@@ -17,7 +17,6 @@ namespace PerfMonAgent.Utility
         /// 
         public ReturnCode GetResponse(Uri uri, out WebResponse response)
         {
-            ReturnCode rc = ReturnCode.kOk;
             response = null;
 
             WebRequest request = WebRequest.Create(uri);
@@ -37,12 +36,12 @@ namespace PerfMonAgent.Utility
                 // case.
                 if (e.Status == WebExceptionStatus.ProtocolError)
                 {
-                    var errorResonse = (HttpWebResponse)e.Response;
-                    if (errorResonse != null)
+                    var errorResponse = (HttpWebResponse)e.Response;
+                    if (errorResponse != null)
                     {
-                        if (errorResonse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
+                        if (errorResponse.StatusCode == HttpStatusCode.ProxyAuthenticationRequired)
                         {
-                            errorResonse.Close();
+                            errorResponse.Close();
                             return ReturnCode.kProxyAuthenticationRequired;
                         }
                     }
@@ -50,7 +49,7 @@ namespace PerfMonAgent.Utility
                 // Every other web failure, including other HTTP errors, passes to the caller.
                 throw e;
             }
-            return rc;
+            return ReturnCode.kOk;
         }
     }
 }
