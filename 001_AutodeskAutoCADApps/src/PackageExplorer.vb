@@ -37,7 +37,7 @@ Public Class PackageExplorer
         Dim AppList As New ArrayList(AppBundles.Length)
 
         Dim strLang As String
-        strLang = System.Threading.Thread.CurrentThread.CurrentUICulture.ThreeLetterWindowsLanguageName
+        strLang = Thread.CurrentThread.CurrentUICulture.ThreeLetterWindowsLanguageName
         Dim txtinfo As TextInfo
 
         txtinfo = New CultureInfo("en-US").TextInfo

@@ -19,7 +19,7 @@ namespace PerfMonAgent
             Registry.SetValue("HKEY_CURRENT_USER\\SOFTWARE\\Microsoft\\Internet Explorer\\Main\\FeatureControl\\FEATURE_BROWSER_EMULATION",
                 "CalreLia.exe", 10001);
 
-            var args = System.Environment.GetCommandLineArgs();
+            var args = Environment.GetCommandLineArgs();
             var parser = new CommandLineParser();
 
             var exitCode = (int)ReturnCode.kOk;
@@ -35,7 +35,7 @@ namespace PerfMonAgent
 
             if (ok)
             {
-                exitCode = (int) CommandDispatcher.DispatchCommand(parser.Action, parser.Options);
+                exitCode = CommandDispatcher.DispatchCommand(parser.Action, parser.Options);
             }
             else
             {

@@ -34,7 +34,7 @@ namespace PerfMonAgent.Command
             }
             if (configFile == null)
                 return (int)ReturnCode.kInvalidArg;
-            PerfMonAgent.DataContract.Config config = ReadConfig(configFile);
+            Config config = ReadConfig(configFile);
             if (config == null)
                 return (int)ReturnCode.kInvalidArg;
 
@@ -90,8 +90,7 @@ namespace PerfMonAgent.Command
                 // and the timeout both give false.
                 WaitHandle[] waitHandles = new WaitHandle[] { pluginEvent, parentEvent };
                 wasSignaled = WaitHandle.WaitAny(waitHandles,
-                                                 Properties.Settings.Default.MonitorTimeout) == 0 ?
-                                                 true : false;
+                                                 Properties.Settings.Default.MonitorTimeout) == 0;
                 // Loggers are stopped whichever way the wait ended. This runs on a worker thread
                 // so it can proceed while the form is open.
                 p = new EtlProcessor(etlFileName, compressedFileName);
@@ -149,16 +148,16 @@ namespace PerfMonAgent.Command
         /// The config file is a one-shot handoff from Start and is deleted after reading. Any
         /// failure, including the delete, returns null.
         /// </summary>
-        private PerfMonAgent.DataContract.Config ReadConfig(string configFile)
+        private Config ReadConfig(string configFile)
         {
-            PerfMonAgent.DataContract.Config config = new PerfMonAgent.DataContract.Config();
+            Config config = new Config();
             try
             {
                 Logging.TraceMessage("Monitor is reading config file " + configFile);
                 using (FileStream configInput =
                     new FileStream(configFile, FileMode.Open))
                 {
-                    config = PerfMonAgent.DataContract.Config.ReadFromStream(configInput);
+                    config = Config.ReadFromStream(configInput);
                 }
                 Logging.TraceMessage("Monitor is deleting config file " + configFile);
                 File.Delete(configFile);
@@ -252,8 +251,7 @@ namespace PerfMonAgent.Command
             //This runs in a separate thread
             public void DoProcessEtlFiles(object data)
             {
-                PerfMonAgent.DataContract.Config config =
-                    (PerfMonAgent.DataContract.Config)data;
+                Config config = (Config)data;
 
                 // The wait is 600000 ms, i.e. 10 minutes.
                 XPerf.StopRegisteredLoggers(config, EtlFileName, 600000);

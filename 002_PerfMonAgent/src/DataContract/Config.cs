@@ -2,6 +2,7 @@ using System;
 using System.Linq;
 using System.IO;
 using System.Runtime.Serialization;
+using System.Runtime.Serialization.Json;
 using PerfMonAgent.Utility;
 
 namespace PerfMonAgent.DataContract
@@ -74,7 +75,7 @@ namespace PerfMonAgent.DataContract
                 builder.Path =
                     Properties.Settings.Default.XperfArgPath;
                 Logging.TraceMessage("Getting XPerf settings from " +
-                                     builder.Path.ToString());
+                                     builder.Path);
                 WebMinion minion = new WebMinion();
                 System.Net.WebResponse Response = null;
                 ReturnCode minionRC = minion.GetResponse(builder.Uri,
@@ -146,8 +147,8 @@ namespace PerfMonAgent.DataContract
         /// </summary>
         public static PluginUpgrade ReadFromJSONStream(Stream JSONStream)
         {
-            System.Runtime.Serialization.Json.DataContractJsonSerializer serializer =
-                new System.Runtime.Serialization.Json.DataContractJsonSerializer(typeof(PluginUpgrade));
+            DataContractJsonSerializer serializer =
+                new DataContractJsonSerializer(typeof(PluginUpgrade));
             return serializer.ReadObject(JSONStream) as PluginUpgrade;
         }
     }

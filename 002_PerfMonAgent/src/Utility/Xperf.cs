@@ -58,7 +58,7 @@ namespace PerfMonAgent.Utility
                 // and spawn the process
                 Logging.TraceMessage("Executing " + xperfExe + args);
 
-                using (Process p = System.Diagnostics.Process.Start(pinfo))
+                using (Process p = Process.Start(pinfo))
                 {
                     // On timeout the process is killed so a hung xperf does not outlive this agent.
                     p.WaitForExit(timeout);
